@@ -189,9 +189,9 @@ Public Class SetupApplication
     End Function
 
     Private Shared Function appPath() As String
-        ' Keeps the trailing backslash, e.g. "C:\App\Setup.exe" gives "C:\App\", so callers
-        ' append bare file names.
-        Return System.Windows.Forms.Application.ExecutablePath.Substring(0, System.Windows.Forms.Application.ExecutablePath.LastIndexOf("\") + 1)
+        ' Keeps the trailing directory separator, e.g. "C:\App\Setup.exe" gives "C:\App\", so
+        ' callers append bare file names.
+        Return System.Windows.Forms.Application.ExecutablePath.Substring(0, System.Windows.Forms.Application.ExecutablePath.LastIndexOf(Path.DirectorySeparatorChar) + 1)
     End Function
 
     Private Shared Function getCVViewerPath() As String

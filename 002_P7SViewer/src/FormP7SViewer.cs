@@ -37,6 +37,7 @@ namespace P7SViewer
         private TextBox textBoxCryptoErrors;
         private Button buttonOpenUnsignedFile;
         private Button buttonSaveUnsignedFile;
+        private Button buttonAbout;
 
 
         #endregion
@@ -111,6 +112,7 @@ namespace P7SViewer
             this.labelSigners = new System.Windows.Forms.Label();
             this.buttonOpenUnsignedFile = new System.Windows.Forms.Button();
             this.buttonSaveUnsignedFile = new System.Windows.Forms.Button();
+            this.buttonAbout = new System.Windows.Forms.Button();
             this.statusStrip.SuspendLayout();
             this.groupBoxSigners.SuspendLayout();
             this.SuspendLayout();
@@ -311,12 +313,23 @@ namespace P7SViewer
             this.buttonSaveUnsignedFile.UseVisualStyleBackColor = true;            
             this.buttonSaveUnsignedFile.Click += new System.EventHandler(this.buttonSave_Click);
             // 
+            // buttonAbout
+            // 
+            this.buttonAbout.Location = new System.Drawing.Point(373, 410);
+            this.buttonAbout.Name = "buttonAbout";
+            this.buttonAbout.Size = new System.Drawing.Size(48, 24);
+            this.buttonAbout.TabIndex = 5;
+            this.buttonAbout.Text = "?";
+            this.buttonAbout.UseVisualStyleBackColor = true;
+            this.buttonAbout.Click += new System.EventHandler(this.buttonAbout_Click);
+            // 
             // FormP7SViewer
             // 
             this.AutoScaleDimensions = new System.Drawing.SizeF(6F, 13F);
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.CancelButton = this.buttonQuit;
             this.ClientSize = new System.Drawing.Size(514, 464);
+            this.Controls.Add(this.buttonAbout);
             this.Controls.Add(this.buttonSaveUnsignedFile);
             this.Controls.Add(this.buttonOpenUnsignedFile);
             this.Controls.Add(this.groupBoxSigners);

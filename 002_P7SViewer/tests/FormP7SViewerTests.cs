@@ -1,0 +1,100 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Xunit;
+
+namespace P7SViewer
+{
+    // Opens FormP7SViewer as the program does for a file argument ("%1"), under the X
+    // display that .ci/run starts, and reads what its controls show.
+    public class FormP7SViewerTests : IDisposable
+    {
+        readonly string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+        static readonly TimeSpan utcOffset = TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now);
+
+        public FormP7SViewerTests()
+        {
+            Directory.CreateDirectory(folder);
+        }
+
+        public void Dispose()
+        {
+            Directory.Delete(folder, true);
+        }
+
+        string Write(string name, byte[] data)
+        {
+            string path = Path.Combine(folder, name);
+            File.WriteAllBytes(path, data);
+            return path;
+        }
+
+        // Runs action, closing each message box it opens; returns the boxes' captions.
+        static List<string> ClosingBoxes(Action action)
+        {
+            List<string> captions = new List<string>();
+            using (Timer timer = new Timer { Interval = 100 })
+            {
+                timer.Tick += (sender, e) =>
+                {
+                    foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                    {
+                        captions.Add(box.Text);
+                        box.Close();
+                    }
+                };
+                timer.Start();
+                action();
+            }
+            return captions;
+        }
+
+        static T Control<T>(Form form, string name) where T : Control
+        {
+            return (T)form.Controls.Find(name, true)[0];
+        }
+
+        static Dictionary<string, string> Properties(Form form)
+        {
+            return Control<ListView>(form, "listViewSignedFileProperties").Items.Cast<ListViewItem>()
+                .ToDictionary(i => i.Text, i => i.SubItems.Count > 1 ? i.SubItems[1].Text : null);
+        }
+
+        [Fact]
+        public void ShowsSignersPropertiesAndContentOfSignedFile()
+        {
+            string path = Write("cargo.p7s", SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", true, DateTime.UtcNow.AddYears(1), "Alice Signer", "Bob Signer"));
+            FormP7SViewer form = null;
+
+            Assert.Empty(ClosingBoxes(() => form = new FormP7SViewer(path)));
+            using (form)
+            {
+                ComboBox signers = Control<ComboBox>(form, "comboBoxSigners");
+                Assert.Equal(new[] { "Alice Signer", "Bob Signer" }, signers.Items.Cast<string>().OrderBy(n => n));
+                signers.SelectedIndex = signers.Items.IndexOf("Alice Signer");
+                Dictionary<string, string> first = Properties(form);
+                Assert.Equal("Alice Signer", first[StringEN.listViewSignedFilePropertiesIssuer]);
+                Assert.Equal("Alice Signer", first[StringEN.listViewSignedFilePropertiesSubjectName]);
+                Assert.Equal((SignedFiles.SigningTime + utcOffset).ToString(), first[StringEN.listViewSignedFilePropertiesSigningDate]);
+                Assert.Equal(StringEN.listViewSignedFilePropertiesTSAServerNotAvailable, first[StringEN.listViewSignedFilePropertiesTSAServer]);
+                Assert.Equal("RSA 1024", first[StringEN.listViewSignedFilePropertiesSigningAlgorithm]);
+                Assert.Equal("cargo.xml", first[StringEN.listViewSignedFilePropertiesSignedDocumentName]);
+                Assert.Equal(StringEN.SignerStatusCertificateStatusValid, first[StringEN.listViewSignedFilePropertiesCertificateStatus]);
+                Assert.Equal(StringEN.messageIntegrityOK, first[StringEN.listViewIntegrityPropertiesCertificateStatus]);
+                Assert.True(Control<Button>(form, "buttonSaveUnsignedFile").Enabled);
+                Assert.Equal(StringEN.cargoID + "C-17\r\n" + StringEN.senderUN + "alice\r\n" + StringEN.senderFN + "Alice Sender\r\n"
+                    + StringEN.recipientUN + "bob\r\n" + StringEN.recipientFN + "Bob Recipient\r\n" + StringEN.trackingID + "T-9\r\n"
+                    + StringEN.trackingDesc + "Delivered\r\n" + StringEN.trackingDateTime + new DateTime(2026, 3, 4, 5, 6, 7),
+                    Control<TextBox>(form, "textBoxCryptoErrors").Text);
+
+                signers.SelectedIndex = signers.Items.IndexOf("Bob Signer");
+                Dictionary<string, string> second = Properties(form);
+                Assert.Equal("Bob Signer", second[StringEN.listViewSignedFilePropertiesSubjectName]);
+                Assert.Equal("Test TSA", second[StringEN.listViewSignedFilePropertiesTSAServer]);
+                Assert.Equal((SignedFiles.TimeStampTime + utcOffset).ToString(), second[StringEN.listViewSignedFilePropertiesSigningDate]);
+            }
+        }
+    }
+}
