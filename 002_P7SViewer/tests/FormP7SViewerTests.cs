@@ -96,5 +96,109 @@ namespace P7SViewer
                 Assert.Equal((SignedFiles.TimeStampTime + utcOffset).ToString(), second[StringEN.listViewSignedFilePropertiesSigningDate]);
             }
         }
+        [Fact]
+        public void ShowsBase64File()
+        {
+            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", false, DateTime.UtcNow.AddYears(1), "Alice Signer");
+            string path = Write("cargo.p7s", System.Text.Encoding.ASCII.GetBytes(Convert.ToBase64String(signed)));
+
+            using (FormP7SViewer form = new FormP7SViewer(path))
+            {
+                Assert.Equal("Alice Signer", Control<ComboBox>(form, "comboBoxSigners").Text);
+                Assert.Equal(StringEN.messageIntegrityOK, Properties(form)[StringEN.listViewIntegrityPropertiesCertificateStatus]);
+                Assert.StartsWith(StringEN.cargoID + "C-17\r\n", Control<TextBox>(form, "textBoxCryptoErrors").Text);
+            }
+        }
+
+        [Fact]
+        public void FileThatIsNotSignedOrContentThatIsNotXmlGetsErrorBox()
+        {
+            string text = Write("notes.p7s", System.Text.Encoding.ASCII.GetBytes("no signed file"));
+            string plain = Write("plain.p7s", SignedFiles.Sign("plain text", "plain.txt", false, DateTime.UtcNow.AddYears(1), "Alice Signer"));
+            FormP7SViewer form = null;
+
+            Assert.Equal(new[] { StringEN.MessageBoxError }, ClosingBoxes(() => form = new FormP7SViewer(text)));
+            using (form)
+            {
+                Assert.Empty(Control<ComboBox>(form, "comboBoxSigners").Items);
+                Assert.False(Control<Button>(form, "buttonOpenUnsignedFile").Enabled);
+                Assert.False(Control<Button>(form, "buttonSaveUnsignedFile").Enabled);
+            }
+
+            Assert.Equal(new[] { StringEN.MessageBoxError }, ClosingBoxes(() => form = new FormP7SViewer(plain)));
+            using (form)
+            {
+                Assert.Equal("Alice Signer", Control<ComboBox>(form, "comboBoxSigners").Text);
+                Assert.Equal("", Control<TextBox>(form, "textBoxCryptoErrors").Text);
+            }
+        }
+
+        [Fact]
+        public void DocumentNameFallsBackToFileNameElseUnsignedFileButtonsAreDisabled()
+        {
+            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, null, false, DateTime.UtcNow.AddYears(1), "Alice Signer");
+
+            using (FormP7SViewer form = new FormP7SViewer(Write("cargo.xml.p7s", signed)))
+            {
+                Assert.Equal("cargo.xml", Properties(form)[StringEN.listViewSignedFilePropertiesSignedDocumentName]);
+                Assert.True(Control<Button>(form, "buttonOpenUnsignedFile").Enabled);
+            }
+            using (FormP7SViewer form = new FormP7SViewer(Write("cargo.p7s", signed)))
+            {
+                Assert.Equal(StringEN.SignerStatusInformationUnknown, Properties(form)[StringEN.listViewSignedFilePropertiesSignedDocumentName]);
+                Assert.False(Control<Button>(form, "buttonOpenUnsignedFile").Enabled);
+                Assert.False(Control<Button>(form, "buttonSaveUnsignedFile").Enabled);
+            }
+        }
+
+        [Fact]
+        public void ExpiredCertificateAndChangedContentAreShownNotValid()
+        {
+            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", false, DateTime.UtcNow.AddDays(-1), "Alice Signer");
+            string changed = System.Text.Encoding.GetEncoding(28591).GetString(signed).Replace("C-17", "C-18");
+
+            using (FormP7SViewer form = new FormP7SViewer(Write("cargo.p7s", System.Text.Encoding.GetEncoding(28591).GetBytes(changed))))
+            {
+                Dictionary<string, string> properties = Properties(form);
+                Assert.Equal(StringEN.SignerStatusCertificateStatusNotValid, properties[StringEN.listViewSignedFilePropertiesCertificateStatus]);
+                Assert.NotEqual(StringEN.messageIntegrityOK, properties[StringEN.listViewIntegrityPropertiesCertificateStatus]);
+                Assert.False(Control<Button>(form, "buttonSaveUnsignedFile").Enabled);
+            }
+        }
+
+        [Fact]
+        public void OpenUnsignedFileWritesContentToTempFolderUnderDocumentName()
+        {
+            string document = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".xml");
+            string path = Write("cargo.p7s", SignedFiles.Sign(SignedFiles.Cargo, Path.GetFileName(document), false, DateTime.UtcNow.AddYears(1), "Alice Signer"));
+
+            using (FormP7SViewer form = new FormP7SViewer(path))
+            {
+                ClosingBoxes(Control<Button>(form, "buttonOpenUnsignedFile").PerformClick);
+            }
+            Assert.Equal(SignedFiles.Cargo, File.ReadAllText(document));
+            File.Delete(document);
+        }
+
+        [Fact]
+        public void LanguageFileSetsTheTextsOfTheWindow()
+        {
+            string quit = StringEN.buttonQuit, source = StringEN.labelSource;
+            StringEN.Init(Write("P7SViewerLang.txt", System.Text.Encoding.UTF8.GetBytes("buttonQuit=&Ende\nlabelSource=Quelldatei:\nnoSuchString=x\nno separator\n")));
+            try
+            {
+                using (FormP7SViewer form = new FormP7SViewer())
+                {
+                    Assert.Equal("&Ende", Control<Button>(form, "buttonQuit").Text);
+                    Assert.Equal("Quelldatei:", Control<Label>(form, "labelSource").Text);
+                    Assert.Equal("Show certificate", Control<Button>(form, "buttonShowCertificate").Text);
+                }
+            }
+            finally
+            {
+                StringEN.buttonQuit = quit;
+                StringEN.labelSource = source;
+            }
+        }
     }
 }
