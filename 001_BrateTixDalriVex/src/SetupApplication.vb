@@ -54,14 +54,15 @@ Public Class SetupApplication
                 .UseShellExecute = True
             End With
 
-            Dim proc As Process = Process.Start(start)
-            ' Int32.MaxValue milliseconds is 2147483647 ms, about 24.8 days, so in practice
-            ' this waits until the installer exits.
-            proc.WaitForExit(Int32.MaxValue)
+            Using proc As Process = Process.Start(start)
+                ' Int32.MaxValue milliseconds is 2147483647 ms, about 24.8 days, so in practice
+                ' this waits until the installer exits.
+                proc.WaitForExit(Int32.MaxValue)
 
-            ' Zero is read as success, matching S_OK. A nonzero code from the installer is
-            ' reported as it stands, and it can equal E_FAIL or E_FILENOTFOUND.
-            Return proc.ExitCode
+                ' Zero is read as success, matching S_OK. A nonzero code from the installer is
+                ' reported as it stands, and it can equal E_FAIL or E_FILENOTFOUND.
+                Return proc.ExitCode
+            End Using
         Else
             Return E_FILENOTFOUND
         End If
@@ -78,11 +79,13 @@ Public Class SetupApplication
                 ' The extension's default value names the ProgID key, e.g. ".cvm" points to
                 ' "BrateTix.CVViewer.Media".
                 subkey.SetValue(String.Empty, iKey, RegistryValueKind.String)
+                subkey.Close()
 
                 subkey = Registry.ClassesRoot.CreateSubKey(iKey & "\Shell\Open\Command", RegistryKeyPermissionCheck.ReadWriteSubTree)
 
-                ' Only the opened file's path is quoted through "%1".
-                subkey.SetValue(String.Empty, iFileName & " ""%1""", RegistryValueKind.String)
+                ' The program's path and the opened file's path ("%1") are quoted, so spaces survive.
+                subkey.SetValue(String.Empty, """" & iFileName & """ ""%1""", RegistryValueKind.String)
+                subkey.Close()
 
                 Return S_OK
             Catch expType As Exception
@@ -90,10 +93,18 @@ Public Class SetupApplication
             End Try
         Else
             Try
-                ' DeleteSubKeyTree throws when the key is absent, so removing an association
-                ' that is not registered returns E_FAIL. Only the extension key is deleted
-                ' here.
-                Registry.ClassesRoot.DeleteSubKeyTree(iExtension)
+                ' Only this program's entries go: the extension's default value while it still
+                ' names iKey, the extension key once it is left empty, and the ProgID key. Other
+                ' entries of a shared extension such as .p7s stay, and a key that is already
+                ' gone is no failure.
+                Dim subkey As RegistryKey = Registry.ClassesRoot.OpenSubKey(iExtension, True)
+                If subkey IsNot Nothing Then
+                    If iKey.Equals(subkey.GetValue(String.Empty)) Then subkey.DeleteValue(String.Empty)
+                    Dim isEmpty As Boolean = subkey.ValueCount = 0 AndAlso subkey.SubKeyCount = 0
+                    subkey.Close()
+                    If isEmpty Then Registry.ClassesRoot.DeleteSubKey(iExtension)
+                End If
+                Registry.ClassesRoot.DeleteSubKeyTree(iKey, False)
 
                 Return S_OK
             Catch expType As Exception
@@ -115,14 +126,16 @@ Public Class SetupApplication
 
                 Dim subkey1 As RegistryKey = subkey.CreateSubKey("Shell\Open\Command", RegistryKeyPermissionCheck.ReadWriteSubTree)
 
-                subkey1.SetValue(String.Empty, iHostFileName & " ""%1""", RegistryValueKind.String)
+                subkey1.SetValue(String.Empty, """" & iHostFileName & """ ""%1""", RegistryValueKind.String)
+                subkey1.Close()
+                subkey.Close()
                 Return S_OK
             Catch expType As Exception
                 Return E_FAIL
             End Try
         Else
             Try
-                Registry.ClassesRoot.DeleteSubKeyTree(iProtocolKey)
+                Registry.ClassesRoot.DeleteSubKeyTree(iProtocolKey, False)
 
                 Return S_OK
             Catch expType As Exception
@@ -146,11 +159,12 @@ Public Class SetupApplication
                 .UseShellExecute = True
             End With
 
-            Dim proc As Process = Process.Start(start)
-            proc.WaitForExit(Int32.MaxValue)
+            Using proc As Process = Process.Start(start)
+                proc.WaitForExit(Int32.MaxValue)
 
-            ' regsvr32 exits with 0 on success, which matches S_OK.
-            Return proc.ExitCode
+                ' regsvr32 exits with 0 on success, which matches S_OK.
+                Return proc.ExitCode
+            End Using
         Else
             Return E_FILENOTFOUND
         End If
@@ -221,8 +235,8 @@ Public Class SetupApplication
     End Function
 
     Private Shared Sub outputMessageToNTEventLog(ByVal iSourceName As String, ByVal iCompanyName As String, ByVal iMessage As String, ByVal iType As EventLogEntryType)
-        ' Creating an event source needs administrator rights. Without them this throws, and
-        ' main does not catch that exception.
+        ' Creating an event source needs administrator rights. Without them this throws
+        ' (UnauthorizedAccessException under Mono), and main returns E_FAIL.
         If Not EventLog.SourceExists(iSourceName) Then
             EventLog.CreateEventSource(iSourceName, iCompanyName)
         End If
@@ -353,13 +367,13 @@ Public Class SetupApplication
                     checkReturnValue("Extension P7S", registerFileType(".p7s", "BrateTix.TimeStamp.Certificate", appPath() & "P7S Viewer.exe", uninstall), uninstall)
             End Select
 
-            ' This runs only after every step has succeeded or been ignored. Its result is not
-            ' checked, so main still returns S_OK.
-            createFlagFile(appPath() & "cv.installed", uninstall)
-
-            Return S_OK
+            ' This runs only after every step has succeeded or been ignored. Its result, S_OK
+            ' or E_FAIL, is the exit code.
+            Return createFlagFile(appPath() & "cv.installed", uninstall)
         Catch ex As SetupException
             Return ex.retval
+        Catch ex As Exception When TypeOf ex Is System.Security.SecurityException OrElse TypeOf ex Is UnauthorizedAccessException
+            Return E_FAIL
         End Try
     End Function
 

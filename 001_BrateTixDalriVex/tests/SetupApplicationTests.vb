@@ -44,10 +44,10 @@ Public Class SetupApplicationTests
 
         Assert.Equal(0, runSetup(""))
         Assert.Equal("", classesRootValue("bratetix", "URL Protocol"))
-        Assert.Equal(Path.Combine(appDir, "CVViewer.exe") & " ""%1""", classesRootValue("cvviewer\Shell\Open\Command"))
+        Assert.Equal("""" & Path.Combine(appDir, "CVViewer.exe") & """ ""%1""", classesRootValue("cvviewer\Shell\Open\Command"))
         Assert.Equal("BrateTix.CVViewer.Container", classesRootValue(".cvc"))
         Assert.Equal("BrateTix.TimeStamp.Certificate", classesRootValue(".p7s"))
-        Assert.Equal(Path.Combine(appDir, "P7S Viewer.exe") & " ""%1""", classesRootValue("BrateTix.TimeStamp.Certificate\Shell\Open\Command"))
+        Assert.Equal("""" & Path.Combine(appDir, "P7S Viewer.exe") & """ ""%1""", classesRootValue("BrateTix.TimeStamp.Certificate\Shell\Open\Command"))
         Assert.True(File.Exists(marker))
         Assert.Contains("DSOFile COM Reg Success.", eventLogText())
         Assert.Contains("Printer Install Success.", eventLogText())
@@ -60,14 +60,19 @@ Public Class SetupApplicationTests
 
     <Fact>
     Public Sub FileAssociationsOnly()
+        Using key As RegistryKey = Registry.ClassesRoot.CreateSubKey(".p7s")
+            key.SetValue("Content Type", "application/pkcs7-signature")
+        End Using
         Assert.Equal(0, runSetup("/FILEASSOC"))
         Assert.Equal("BrateTix.CVViewer.Media", classesRootValue(".cvm"))
         Assert.Equal("BrateTix.TimeStamp.Certificate", classesRootValue(".p7s"))
         Assert.Null(classesRootValue("bratetix", "URL Protocol"))
 
         Assert.Equal(0, runSetup("/fileassoc /u"))
-        Assert.Null(classesRootValue(".cvm"))
+        Assert.Null(Registry.ClassesRoot.OpenSubKey(".cvm"))
         Assert.Null(classesRootValue(".p7s"))
+        Assert.Equal("application/pkcs7-signature", classesRootValue(".p7s", "Content Type"))
+        Assert.Null(classesRootValue("BrateTix.TimeStamp.Certificate\Shell\Open\Command"))
     End Sub
 
     <Fact>

@@ -43,9 +43,7 @@ namespace P7SViewer
                 if (o.Values[0].GetType().ToString().Contains("Pkcs.Pkcs9SigningTime"))
                 {
                     Pkcs9SigningTime t = new Pkcs9SigningTime(o.Values[0].RawData);
-                    DateTime timeLocal = t.SigningTime;
-                    TimeSpan tzUtcOffset = TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now);
-                    timeLocal += tzUtcOffset;
+                    DateTime timeLocal = TimeZone.CurrentTimeZone.ToLocalTime(t.SigningTime);
                     signinigDate = timeLocal.ToString();
                     break;
                 }
@@ -82,8 +80,7 @@ namespace P7SViewer
                     {
                         TimeStampToken tst = new TimeStampToken(new CmsSignedData(o.Values[0].RawData));
                         try {
-                            DateTime timeLocal = tst.TimeStampInfo.GenTime;
-                            timeLocal += TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now);
+                            DateTime timeLocal = TimeZone.CurrentTimeZone.ToLocalTime(tst.TimeStampInfo.GenTime);
                             signinigDate = timeLocal.ToString();
                         } catch {}
 
@@ -137,6 +134,7 @@ namespace P7SViewer
             {
                 if (DateTime.Now > certificate.NotAfter) return SignerStatus.CertificateStatusNotValid;
                 if ((DateTime.Now).AddHours(-12) < certificate.NotBefore) return SignerStatus.CertificateStatusNotValid;
+                if (!new X509Chain().Build(certificate)) return SignerStatus.CertificateStatusNotValid;
                 return SignerStatus.CertificateStatusValid;
             }
             catch { return SignerStatus.CertificateStatusNotValid; }

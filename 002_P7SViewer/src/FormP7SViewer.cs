@@ -585,9 +585,10 @@ namespace P7SViewer
                     infoSigners.Add(new SignerInformations(signer));
                 }                
                 //afiseaza datele din xml
+                string tempFile = null;
                 try
                 {       
-                    string tempFile = Path.GetTempFileName();
+                    tempFile = Path.GetTempFileName();
                     File.WriteAllBytes(tempFile, signedMessage.ContentInfo.Content);
                     XMLInfo xmlInfo = new XMLInfo(tempFile);
                     textBoxCryptoErrors.Text += (StringEN.cargoID + xmlInfo.cargoID + "\r\n");
@@ -610,12 +611,15 @@ namespace P7SViewer
                     {
                         textBoxCryptoErrors.Text += (StringEN.trackingDateTime + xmlInfo.trackingDate);
                     }
-                    File.Delete(tempFile);
                 }
                 catch (Exception ex)
                 {
                     MessageBox.Show(StringEN.invalidXMLFile + "\r\n" + ex.Message, StringEN.MessageBoxError, MessageBoxButtons.OK, MessageBoxIcon.Error);
                 }                
+                finally
+                {
+                    if (tempFile != null) File.Delete(tempFile);
+                }
             }
             catch (Exception ex)
             {

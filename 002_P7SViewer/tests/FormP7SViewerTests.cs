@@ -12,7 +12,6 @@ namespace P7SViewer
     public class FormP7SViewerTests : IDisposable
     {
         readonly string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-        static readonly TimeSpan utcOffset = TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now);
 
         public FormP7SViewerTests()
         {
@@ -65,7 +64,7 @@ namespace P7SViewer
         [Fact]
         public void ShowsSignersPropertiesAndContentOfSignedFile()
         {
-            string path = Write("cargo.p7s", SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", true, DateTime.UtcNow.AddYears(1), "Alice Signer", "Bob Signer"));
+            string path = Write("cargo.p7s", SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", true, DateTime.UtcNow.AddYears(1), true, "Alice Signer", "Bob Signer"));
             FormP7SViewer form = null;
 
             Assert.Empty(ClosingBoxes(() => form = new FormP7SViewer(path)));
@@ -75,9 +74,9 @@ namespace P7SViewer
                 Assert.Equal(new[] { "Alice Signer", "Bob Signer" }, signers.Items.Cast<string>().OrderBy(n => n));
                 signers.SelectedIndex = signers.Items.IndexOf("Alice Signer");
                 Dictionary<string, string> first = Properties(form);
-                Assert.Equal("Alice Signer", first[StringEN.listViewSignedFilePropertiesIssuer]);
+                Assert.Equal("Test CA", first[StringEN.listViewSignedFilePropertiesIssuer]);
                 Assert.Equal("Alice Signer", first[StringEN.listViewSignedFilePropertiesSubjectName]);
-                Assert.Equal((SignedFiles.SigningTime + utcOffset).ToString(), first[StringEN.listViewSignedFilePropertiesSigningDate]);
+                Assert.Equal(SignedFiles.SigningTime.ToLocalTime().ToString(), first[StringEN.listViewSignedFilePropertiesSigningDate]);
                 Assert.Equal(StringEN.listViewSignedFilePropertiesTSAServerNotAvailable, first[StringEN.listViewSignedFilePropertiesTSAServer]);
                 Assert.Equal("RSA 1024", first[StringEN.listViewSignedFilePropertiesSigningAlgorithm]);
                 Assert.Equal("cargo.xml", first[StringEN.listViewSignedFilePropertiesSignedDocumentName]);
@@ -93,13 +92,13 @@ namespace P7SViewer
                 Dictionary<string, string> second = Properties(form);
                 Assert.Equal("Bob Signer", second[StringEN.listViewSignedFilePropertiesSubjectName]);
                 Assert.Equal("Test TSA", second[StringEN.listViewSignedFilePropertiesTSAServer]);
-                Assert.Equal((SignedFiles.TimeStampTime + utcOffset).ToString(), second[StringEN.listViewSignedFilePropertiesSigningDate]);
+                Assert.Equal(SignedFiles.TimeStampTime.ToLocalTime().ToString(), second[StringEN.listViewSignedFilePropertiesSigningDate]);
             }
         }
         [Fact]
         public void ShowsBase64File()
         {
-            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", false, DateTime.UtcNow.AddYears(1), "Alice Signer");
+            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", false, DateTime.UtcNow.AddYears(1), true, "Alice Signer");
             string path = Write("cargo.p7s", System.Text.Encoding.ASCII.GetBytes(Convert.ToBase64String(signed)));
 
             using (FormP7SViewer form = new FormP7SViewer(path))
@@ -114,7 +113,7 @@ namespace P7SViewer
         public void FileThatIsNotSignedOrContentThatIsNotXmlGetsErrorBox()
         {
             string text = Write("notes.p7s", System.Text.Encoding.ASCII.GetBytes("no signed file"));
-            string plain = Write("plain.p7s", SignedFiles.Sign("plain text", "plain.txt", false, DateTime.UtcNow.AddYears(1), "Alice Signer"));
+            string plain = Write("plain.p7s", SignedFiles.Sign("plain text", "plain.txt", false, DateTime.UtcNow.AddYears(1), true, "Alice Signer"));
             FormP7SViewer form = null;
 
             Assert.Equal(new[] { StringEN.MessageBoxError }, ClosingBoxes(() => form = new FormP7SViewer(text)));
@@ -136,7 +135,7 @@ namespace P7SViewer
         [Fact]
         public void DocumentNameFallsBackToFileNameElseUnsignedFileButtonsAreDisabled()
         {
-            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, null, false, DateTime.UtcNow.AddYears(1), "Alice Signer");
+            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, null, false, DateTime.UtcNow.AddYears(1), true, "Alice Signer");
 
             using (FormP7SViewer form = new FormP7SViewer(Write("cargo.xml.p7s", signed)))
             {
@@ -152,9 +151,14 @@ namespace P7SViewer
         }
 
         [Fact]
-        public void ExpiredCertificateAndChangedContentAreShownNotValid()
+        public void ExpiredOrSelfSignedCertificateAndChangedContentAreShownNotValid()
         {
-            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", false, DateTime.UtcNow.AddDays(-1), "Alice Signer");
+            using (FormP7SViewer form = new FormP7SViewer(Write("self.p7s", SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", false, DateTime.UtcNow.AddYears(1), false, "Alice Signer"))))
+            {
+                Assert.Equal(StringEN.SignerStatusCertificateStatusNotValid, Properties(form)[StringEN.listViewSignedFilePropertiesCertificateStatus]);
+            }
+
+            byte[] signed = SignedFiles.Sign(SignedFiles.Cargo, "cargo.xml", false, DateTime.UtcNow.AddDays(-1), true, "Alice Signer");
             string changed = System.Text.Encoding.GetEncoding(28591).GetString(signed).Replace("C-17", "C-18");
 
             using (FormP7SViewer form = new FormP7SViewer(Write("cargo.p7s", System.Text.Encoding.GetEncoding(28591).GetBytes(changed))))
@@ -170,7 +174,7 @@ namespace P7SViewer
         public void OpenUnsignedFileWritesContentToTempFolderUnderDocumentName()
         {
             string document = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".xml");
-            string path = Write("cargo.p7s", SignedFiles.Sign(SignedFiles.Cargo, Path.GetFileName(document), false, DateTime.UtcNow.AddYears(1), "Alice Signer"));
+            string path = Write("cargo.p7s", SignedFiles.Sign(SignedFiles.Cargo, Path.GetFileName(document), false, DateTime.UtcNow.AddYears(1), true, "Alice Signer"));
 
             using (FormP7SViewer form = new FormP7SViewer(path))
             {

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Security.Cryptography.Pkcs;
 using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.Cms;
@@ -20,8 +21,8 @@ using Time = Org.BouncyCastle.Asn1.Cms.Time;
 
 namespace P7SViewer
 {
-    // Makes the tests' signed files: self-signed signers, an optional RFC 3161 timestamp
-    // token on the last signer, made by a test TSA.
+    // Makes the tests' signed files: signers issued by a test CA that Mono's store trusts, or
+    // self-signed ones; an optional RFC 3161 timestamp token on the last signer, made by a test TSA.
     static class SignedFiles
     {
         public static readonly DateTime SigningTime = new DateTime(2026, 1, 2, 3, 4, 5, DateTimeKind.Utc);
@@ -33,6 +34,24 @@ namespace P7SViewer
             + "<TrackingDate>2026-03-04T05:06:07.123</TrackingDate></Tracking></Cargo>";
 
         static readonly SecureRandom random = new SecureRandom();
+        static readonly AsymmetricCipherKeyPair caKey = NewKey();
+
+        // Trusts the test CA in a store of the tests' own (XDG_CONFIG_HOME, read when the first
+        // chain is built), with an empty CRL so that revocation can be checked.
+        static SignedFiles()
+        {
+            string config = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(Path.Combine(config, ".mono", "certs", "Trust"));
+            Directory.CreateDirectory(Path.Combine(config, ".mono", "certs", "CA"));
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", config);
+            File.WriteAllBytes(Path.Combine(config, ".mono", "certs", "Trust", "ca.cer"),
+                NewCertificate("Test CA", caKey, DateTime.UtcNow.AddYears(1), false, X509Extensions.BasicConstraints, new BasicConstraints(true)).GetEncoded());
+            X509V2CrlGenerator crl = new X509V2CrlGenerator();
+            crl.SetIssuerDN(new X509Name("CN=Test CA"));
+            crl.SetThisUpdate(DateTime.UtcNow.AddDays(-1));
+            crl.SetNextUpdate(DateTime.UtcNow.AddYears(1));
+            File.WriteAllBytes(Path.Combine(config, ".mono", "certs", "CA", "ca.crl"), crl.Generate(new Asn1SignatureFactory("SHA256WITHRSA", caKey.Private)).GetEncoded());
+        }
 
         static AsymmetricCipherKeyPair NewKey()
         {
@@ -41,24 +60,25 @@ namespace P7SViewer
             return generator.GenerateKeyPair();
         }
 
-        static X509Certificate NewCertificate(string name, AsymmetricCipherKeyPair key, DateTime notAfter, bool timeStamping)
+        // Issued by the test CA when trusted, else self-signed; extension, if any, is critical.
+        static X509Certificate NewCertificate(string name, AsymmetricCipherKeyPair key, DateTime notAfter, bool trusted, DerObjectIdentifier extension, Asn1Encodable value)
         {
             X509V3CertificateGenerator generator = new X509V3CertificateGenerator();
             generator.SetSerialNumber(BigInteger.ValueOf(random.Next(1, int.MaxValue)));
-            generator.SetIssuerDN(new X509Name("CN=" + name));
+            generator.SetIssuerDN(new X509Name("CN=" + (trusted ? "Test CA" : name)));
             generator.SetSubjectDN(new X509Name("CN=" + name));
             generator.SetNotBefore(DateTime.UtcNow.AddDays(-2));
             generator.SetNotAfter(notAfter);
             generator.SetPublicKey(key.Public);
-            if (timeStamping)
+            if (extension != null)
             {
-                generator.AddExtension(X509Extensions.ExtendedKeyUsage, true, new ExtendedKeyUsage(KeyPurposeID.IdKPTimeStamping));
+                generator.AddExtension(extension, true, value);
             }
-            return generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", key.Private));
+            return generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", (trusted ? caKey : key).Private));
         }
 
         // Signs content with one signer per name, DER encoded; documentName may be null.
-        public static byte[] Sign(string content, string documentName, bool timeStampLast, DateTime notAfter, params string[] signers)
+        public static byte[] Sign(string content, string documentName, bool timeStampLast, DateTime notAfter, bool trusted, params string[] signers)
         {
             CmsSignedDataGenerator generator = new CmsSignedDataGenerator();
             List<X509Certificate> certificates = new List<X509Certificate>();
@@ -70,7 +90,7 @@ namespace P7SViewer
             foreach (string name in signers)
             {
                 AsymmetricCipherKeyPair key = NewKey();
-                X509Certificate certificate = NewCertificate(name, key, notAfter, false);
+                X509Certificate certificate = NewCertificate(name, key, notAfter, trusted, null, null);
                 certificates.Add(certificate);
                 generator.AddSigner(key.Private, certificate, CmsSignedGenerator.DigestSha256, new AttributeTable(attributes), null);
             }
@@ -90,7 +110,7 @@ namespace P7SViewer
         static byte[] TimeStamp(byte[] signature)
         {
             AsymmetricCipherKeyPair key = NewKey();
-            X509Certificate certificate = NewCertificate("Test TSA", key, DateTime.UtcNow.AddYears(1), true);
+            X509Certificate certificate = NewCertificate("Test TSA", key, DateTime.UtcNow.AddYears(1), false, X509Extensions.ExtendedKeyUsage, new ExtendedKeyUsage(KeyPurposeID.IdKPTimeStamping));
             TimeStampTokenGenerator generator = new TimeStampTokenGenerator(key.Private, certificate, TspAlgorithms.Sha256, "1.2.3.4");
             generator.SetCertificates(X509StoreFactory.Create("Certificate/Collection", new X509CollectionStoreParameters(new[] { certificate })));
             TimeStampRequestGenerator requestGenerator = new TimeStampRequestGenerator();
