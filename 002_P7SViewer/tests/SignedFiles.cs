@@ -41,16 +41,17 @@ namespace P7SViewer
         static SignedFiles()
         {
             string config = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-            Directory.CreateDirectory(Path.Combine(config, ".mono", "certs", "Trust"));
-            Directory.CreateDirectory(Path.Combine(config, ".mono", "certs", "CA"));
+            string certs = Path.Combine(config, ".mono", "certs");
+            Directory.CreateDirectory(Path.Combine(certs, "Trust"));
+            Directory.CreateDirectory(Path.Combine(certs, "CA"));
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", config);
-            File.WriteAllBytes(Path.Combine(config, ".mono", "certs", "Trust", "ca.cer"),
+            File.WriteAllBytes(Path.Combine(certs, "Trust", "ca.cer"),
                 NewCertificate("Test CA", caKey, DateTime.UtcNow.AddYears(1), false, X509Extensions.BasicConstraints, new BasicConstraints(true)).GetEncoded());
             X509V2CrlGenerator crl = new X509V2CrlGenerator();
             crl.SetIssuerDN(new X509Name("CN=Test CA"));
             crl.SetThisUpdate(DateTime.UtcNow.AddDays(-1));
             crl.SetNextUpdate(DateTime.UtcNow.AddYears(1));
-            File.WriteAllBytes(Path.Combine(config, ".mono", "certs", "CA", "ca.crl"), crl.Generate(new Asn1SignatureFactory("SHA256WITHRSA", caKey.Private)).GetEncoded());
+            File.WriteAllBytes(Path.Combine(certs, "CA", "ca.crl"), crl.Generate(new Asn1SignatureFactory("SHA256WITHRSA", caKey.Private)).GetEncoded());
         }
 
         static AsymmetricCipherKeyPair NewKey()
