@@ -234,17 +234,17 @@ Public Class SetupApplication
         End If
     End Function
 
-    Private Shared Sub outputMessageToNTEventLog(ByVal iSourceName As String, ByVal iCompanyName As String, ByVal iMessage As String, ByVal iType As EventLogEntryType)
+    Private Shared Sub outputMessageToNTEventLog(ByVal iSourceName As String, ByVal iLogName As String, ByVal iMessage As String, ByVal iType As EventLogEntryType)
         ' Creating an event source needs administrator rights. Without them this throws
         ' (UnauthorizedAccessException under Mono), and main returns E_FAIL.
         If Not EventLog.SourceExists(iSourceName) Then
-            EventLog.CreateEventSource(iSourceName, iCompanyName)
+            EventLog.CreateEventSource(iSourceName, iLogName)
         End If
 
-        Dim appLog As New EventLog(iCompanyName)
+        Dim appLog As New EventLog(iLogName)
 
         ' The static WriteEntry writes through the source, which is bound to the log named by
-        ' iCompanyName.
+        ' iLogName.
         EventLog.WriteEntry(iSourceName, iMessage, iType)
     End Sub
 
@@ -323,7 +323,7 @@ Public Class SetupApplication
     ''' </summary>
     <STAThread()> _
     Public Shared Function main(ByVal iArgs As String()) As Integer
-        Dim useadmin As Boolean
+        Dim ignoreFailures As Boolean
         Dim uninstall As Boolean
         Dim install As installMode = installMode.all
 
@@ -337,7 +337,7 @@ Public Class SetupApplication
                     Case "/FILEASSOC"
                         install = installMode.fileAssoc
                     Case "/I"
-                        useadmin = True
+                        ignoreFailures = True
                 End Select
             Next
         End If
@@ -347,15 +347,15 @@ Public Class SetupApplication
                 Case installMode.all
                     ' In this branch /I is passed as the ignore flag, so with /I a failed step
                     ' neither logs nor stops setup.
-                    checkReturnValue("BrateTix Protocol", registerProtocol("bratetix", appPath() & "BrateTix.exe", uninstall), useadmin)
-                    checkReturnValue("RPlayer Protocol", registerProtocol("cvviewer", appPath() & "CVViewer.exe", uninstall), useadmin)
+                    checkReturnValue("BrateTix Protocol", registerProtocol("bratetix", appPath() & "BrateTix.exe", uninstall), ignoreFailures)
+                    checkReturnValue("RPlayer Protocol", registerProtocol("cvviewer", appPath() & "CVViewer.exe", uninstall), ignoreFailures)
 
-                    checkReturnValue("Extension CVM", registerFileType(".cvm", "BrateTix.CVViewer.Media", appPath() & "CVViewer.exe", uninstall), useadmin)
-                    checkReturnValue("Extension CVD", registerFileType(".cvd", "BrateTix.CVViewer.Document", appPath() & "CVViewer.exe", uninstall), useadmin)
-                    checkReturnValue("Extension CVC", registerFileType(".cvc", "BrateTix.CVViewer.Container", appPath() & "CVViewer.exe", uninstall), useadmin)
-                    checkReturnValue("Extension P7S", registerFileType(".p7s", "BrateTix.TimeStamp.Certificate", appPath() & "P7S Viewer.exe", uninstall), useadmin)
+                    checkReturnValue("Extension CVM", registerFileType(".cvm", "BrateTix.CVViewer.Media", appPath() & "CVViewer.exe", uninstall), ignoreFailures)
+                    checkReturnValue("Extension CVD", registerFileType(".cvd", "BrateTix.CVViewer.Document", appPath() & "CVViewer.exe", uninstall), ignoreFailures)
+                    checkReturnValue("Extension CVC", registerFileType(".cvc", "BrateTix.CVViewer.Container", appPath() & "CVViewer.exe", uninstall), ignoreFailures)
+                    checkReturnValue("Extension P7S", registerFileType(".p7s", "BrateTix.TimeStamp.Certificate", appPath() & "P7S Viewer.exe", uninstall), ignoreFailures)
 
-                    checkReturnValue("DSOFile COM Reg", registerCOMComponent(appPath() & "dsofile.dll", uninstall), useadmin)
+                    checkReturnValue("DSOFile COM Reg", registerCOMComponent(appPath() & "dsofile.dll", uninstall), ignoreFailures)
                     ' Here the uninstall flag is the ignore flag instead, so a failed printer
                     ' removal never stops an uninstall.
                     checkReturnValue("Printer Install", runApplication(getPrinterInstallerPath(), IIf(uninstall, My.Resources.uninstallprinterargs, My.Resources.installprinterargs).ToString), uninstall)
