@@ -147,7 +147,7 @@ Public Class SetupApplication
     Private Shared Function registerCOMComponent(ByVal iFileName As String, ByVal iUninstall As Boolean) As Integer
         ' /s suppresses regsvr32 dialogs and /u unregisters. The path is quoted so spaces
         ' survive.
-        Dim args As String = (IIf(iUninstall, "/s /u ", "/s ")).ToString & """" & iFileName & """"
+        Dim args As String = If(iUninstall, "/s /u ", "/s ") & """" & iFileName & """"
 
         If File.Exists(iFileName) Then
             Dim start As New System.Diagnostics.ProcessStartInfo()
@@ -241,14 +241,12 @@ Public Class SetupApplication
             EventLog.CreateEventSource(iSourceName, iLogName)
         End If
 
-        Dim appLog As New EventLog(iLogName)
-
         ' The static WriteEntry writes through the source, which is bound to the log named by
         ' iLogName.
         EventLog.WriteEntry(iSourceName, iMessage, iType)
     End Sub
 
-    Private Shared Function createFlagFile(ByVal iFileName As String, ByVal iUninstall As Boolean) As Object
+    Private Shared Function createFlagFile(ByVal iFileName As String, ByVal iUninstall As Boolean) As Integer
         Try
             If iUninstall Then
                 ' File.Delete does not throw when the file is already gone.
@@ -256,11 +254,7 @@ Public Class SetupApplication
             Else
                 ' File.Create truncates an existing marker, so reinstalling leaves an empty
                 ' file.
-                Dim fs As FileStream = File.Create(iFileName)
-
-                Using fs
-                    fs.Close()
-                End Using
+                File.Create(iFileName).Close()
             End If
 
             Return S_OK
@@ -358,7 +352,7 @@ Public Class SetupApplication
                     checkReturnValue("DSOFile COM Reg", registerCOMComponent(appPath() & "dsofile.dll", uninstall), ignoreFailures)
                     ' Here the uninstall flag is the ignore flag instead, so a failed printer
                     ' removal never stops an uninstall.
-                    checkReturnValue("Printer Install", runApplication(getPrinterInstallerPath(), IIf(uninstall, My.Resources.uninstallprinterargs, My.Resources.installprinterargs).ToString), uninstall)
+                    checkReturnValue("Printer Install", runApplication(getPrinterInstallerPath(), If(uninstall, My.Resources.uninstallprinterargs, My.Resources.installprinterargs)), uninstall)
                 Case installMode.fileAssoc
                     ' In this mode a failure is ignored only when uninstalling.
                     checkReturnValue("Extension CVM", registerFileType(".cvm", "BrateTix.CVViewer.Media", appPath() & "CVViewer.exe", uninstall), uninstall)
