@@ -42,7 +42,7 @@ Public Class SetupApplicationTests
     Public Sub InstallAllThenUninstall()
         Dim marker As String = Path.Combine(appDir, "cv.installed")
 
-        Assert.Equal(0, runSetup(""))
+        Assert.Equal(SetupApplication.S_OK, runSetup(""))
         Assert.Equal("", classesRootValue("bratetix", "URL Protocol"))
         Assert.Equal("""" & Path.Combine(appDir, "CVViewer.exe") & """ ""%1""", classesRootValue("cvviewer\Shell\Open\Command"))
         Assert.Equal("BrateTix.CVViewer.Container", classesRootValue(".cvc"))
@@ -52,7 +52,7 @@ Public Class SetupApplicationTests
         Assert.Contains("DSOFile COM Reg Success.", eventLogText())
         Assert.Contains("Printer Install Success.", eventLogText())
 
-        Assert.Equal(0, runSetup("/U"))
+        Assert.Equal(SetupApplication.S_OK, runSetup("/U"))
         Assert.Null(classesRootValue("bratetix", "URL Protocol"))
         Assert.Null(classesRootValue(".p7s"))
         Assert.False(File.Exists(marker))
@@ -63,12 +63,12 @@ Public Class SetupApplicationTests
         Using key As RegistryKey = Registry.ClassesRoot.CreateSubKey(".p7s")
             key.SetValue("Content Type", "application/pkcs7-signature")
         End Using
-        Assert.Equal(0, runSetup("/FILEASSOC"))
+        Assert.Equal(SetupApplication.S_OK, runSetup("/FILEASSOC"))
         Assert.Equal("BrateTix.CVViewer.Media", classesRootValue(".cvm"))
         Assert.Equal("BrateTix.TimeStamp.Certificate", classesRootValue(".p7s"))
         Assert.Null(classesRootValue("bratetix", "URL Protocol"))
 
-        Assert.Equal(0, runSetup("/fileassoc /u"))
+        Assert.Equal(SetupApplication.S_OK, runSetup("/fileassoc /u"))
         Assert.Null(Registry.ClassesRoot.OpenSubKey(".cvm"))
         Assert.Null(classesRootValue(".p7s"))
         Assert.Equal("application/pkcs7-signature", classesRootValue(".p7s", "Content Type"))
@@ -87,7 +87,7 @@ Public Class SetupApplicationTests
             Assert.Equal("BrateTix.TimeStamp.Certificate", classesRootValue(".p7s"))
             Assert.False(File.Exists(marker))
 
-            Assert.Equal(0, runSetup("/I"))
+            Assert.Equal(SetupApplication.S_OK, runSetup("/I"))
             Assert.True(File.Exists(marker))
         Finally
             File.Move(dsofile & ".away", dsofile)
