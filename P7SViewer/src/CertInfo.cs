@@ -14,7 +14,7 @@ namespace P7SViewer
     {
         private string subjectName;
         private string certificateIssuer;
-        private string signinigDate;
+        private string signingDate;
         private string documentName;
         private string signingReason;
         private string signingAlgorithm;
@@ -36,7 +36,7 @@ namespace P7SViewer
 
             //Signing Date
             try{
-            signinigDate = SignerStatus.InformationUnknown;
+            signingDate = SignerStatus.InformationUnknown;
             foreach (CryptographicAttributeObject o in sc.SignedAttributes)
             {
                 try {
@@ -44,7 +44,7 @@ namespace P7SViewer
                 {
                     Pkcs9SigningTime t = new Pkcs9SigningTime(o.Values[0].RawData);
                     DateTime timeLocal = TimeZone.CurrentTimeZone.ToLocalTime(t.SigningTime);
-                    signinigDate = timeLocal.ToString();
+                    signingDate = timeLocal.ToString();
                     break;
                 }
                 } catch{}
@@ -81,7 +81,7 @@ namespace P7SViewer
                         TimeStampToken tst = new TimeStampToken(new CmsSignedData(o.Values[0].RawData));
                         try {
                             DateTime timeLocal = TimeZone.CurrentTimeZone.ToLocalTime(tst.TimeStampInfo.GenTime);
-                            signinigDate = timeLocal.ToString();
+                            signingDate = timeLocal.ToString();
                         } catch {}
 
                         SignedCms s = new SignedCms();
@@ -142,7 +142,7 @@ namespace P7SViewer
 
         public string SubjectName        {            get             {                return subjectName;            }        }
         public string CertificateIssuer        {            get             {                return certificateIssuer;            }        }
-        public string SigningDate        {            get { return signinigDate; }        }
+        public string SigningDate        {            get { return signingDate; }        }
         public string TSAServer        {            get { return tsaServer; }        }
         public string DocumentName        {            get { return documentName; }        }
         public string SigningReason        {            get { return signingReason; }        }
