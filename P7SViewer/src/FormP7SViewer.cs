@@ -27,14 +27,14 @@ namespace P7SViewer
         private System.Windows.Forms.GroupBox groupBoxSigners;
         private System.Windows.Forms.Label labelSigners;
         private System.Windows.Forms.ListView listViewSignedFileProperties;
-        private System.Windows.Forms.ColumnHeader columnHeader2;
-        private System.Windows.Forms.ColumnHeader columnHeader3;
+        private System.Windows.Forms.ColumnHeader columnHeaderAttribute;
+        private System.Windows.Forms.ColumnHeader columnHeaderValue;
         private System.Windows.Forms.ImageList imageList;
         private List<SignerInformations> infoSigners = new List<SignerInformations>();
         private byte[] unsignedFile = null;
         private string signedFileInfo = null;
         private string integrityFileInfo = null;
-        private TextBox textBoxCryptoErrors;
+        private TextBox textBoxXMLInfo;
         private Button buttonOpenUnsignedFile;
         private Button buttonSaveUnsignedFile;
         private Button buttonAbout;
@@ -104,10 +104,10 @@ namespace P7SViewer
             this.comboBoxSigners = new System.Windows.Forms.ComboBox();
             this.buttonShowCertificate = new System.Windows.Forms.Button();
             this.groupBoxSigners = new System.Windows.Forms.GroupBox();
-            this.textBoxCryptoErrors = new System.Windows.Forms.TextBox();
+            this.textBoxXMLInfo = new System.Windows.Forms.TextBox();
             this.listViewSignedFileProperties = new System.Windows.Forms.ListView();
-            this.columnHeader2 = new System.Windows.Forms.ColumnHeader();
-            this.columnHeader3 = new System.Windows.Forms.ColumnHeader();
+            this.columnHeaderAttribute = new System.Windows.Forms.ColumnHeader();
+            this.columnHeaderValue = new System.Windows.Forms.ColumnHeader();
             this.imageList = new System.Windows.Forms.ImageList(this.components);
             this.labelSigners = new System.Windows.Forms.Label();
             this.buttonOpenUnsignedFile = new System.Windows.Forms.Button();
@@ -195,7 +195,7 @@ namespace P7SViewer
             // 
             // groupBoxSigners
             // 
-            this.groupBoxSigners.Controls.Add(this.textBoxCryptoErrors);
+            this.groupBoxSigners.Controls.Add(this.textBoxXMLInfo);
             this.groupBoxSigners.Controls.Add(this.listViewSignedFileProperties);
             this.groupBoxSigners.Controls.Add(this.labelSigners);
             this.groupBoxSigners.Controls.Add(this.comboBoxSigners);
@@ -207,15 +207,15 @@ namespace P7SViewer
             this.groupBoxSigners.TabStop = false;
             this.groupBoxSigners.Text = "Details about signed file";
             // 
-            // textBoxCryptoErrors
+            // textBoxXMLInfo
             // 
-            this.textBoxCryptoErrors.Location = new System.Drawing.Point(9, 205);
-            this.textBoxCryptoErrors.Multiline = true;
-            this.textBoxCryptoErrors.Name = "textBoxCryptoErrors";
-            this.textBoxCryptoErrors.ReadOnly = true;
-            this.textBoxCryptoErrors.ScrollBars = System.Windows.Forms.ScrollBars.Vertical;
-            this.textBoxCryptoErrors.Size = new System.Drawing.Size(475, 131);
-            this.textBoxCryptoErrors.TabIndex = 3;
+            this.textBoxXMLInfo.Location = new System.Drawing.Point(9, 205);
+            this.textBoxXMLInfo.Multiline = true;
+            this.textBoxXMLInfo.Name = "textBoxXMLInfo";
+            this.textBoxXMLInfo.ReadOnly = true;
+            this.textBoxXMLInfo.ScrollBars = System.Windows.Forms.ScrollBars.Vertical;
+            this.textBoxXMLInfo.Size = new System.Drawing.Size(475, 131);
+            this.textBoxXMLInfo.TabIndex = 3;
             // 
             // listViewSignedFileProperties
             // 
@@ -223,8 +223,8 @@ namespace P7SViewer
             this.listViewSignedFileProperties.BackColor = System.Drawing.Color.White;
             this.listViewSignedFileProperties.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
             this.listViewSignedFileProperties.Columns.AddRange(new System.Windows.Forms.ColumnHeader[] {
-            this.columnHeader2,
-            this.columnHeader3});
+            this.columnHeaderAttribute,
+            this.columnHeaderValue});
             this.listViewSignedFileProperties.FullRowSelect = true;
             this.listViewSignedFileProperties.HeaderStyle = System.Windows.Forms.ColumnHeaderStyle.None;
             this.listViewSignedFileProperties.Location = new System.Drawing.Point(9, 58);
@@ -237,15 +237,15 @@ namespace P7SViewer
             this.listViewSignedFileProperties.UseCompatibleStateImageBehavior = false;
             this.listViewSignedFileProperties.View = System.Windows.Forms.View.Details;
             // 
-            // columnHeader2
+            // columnHeaderAttribute
             // 
-            this.columnHeader2.Text = "Atribute";
-            this.columnHeader2.Width = 241;
+            this.columnHeaderAttribute.Text = "Atribute";
+            this.columnHeaderAttribute.Width = 241;
             // 
-            // columnHeader3
+            // columnHeaderValue
             // 
-            this.columnHeader3.Text = "Valoare";
-            this.columnHeader3.Width = 232;
+            this.columnHeaderValue.Text = "Valoare";
+            this.columnHeaderValue.Width = 232;
             // 
             // imageList
             // 
@@ -428,7 +428,7 @@ namespace P7SViewer
                     {
                         MessageBox.Show(StringEN.smimeDialogWarning, StringEN.MessageBoxWarning, MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     }
-                    textBoxCryptoErrors.Clear();
+                    textBoxXMLInfo.Clear();
                     ShowSignedFile(dlg.FileName);                   
                 }
             }
@@ -591,25 +591,25 @@ namespace P7SViewer
                     tempFile = Path.GetTempFileName();
                     File.WriteAllBytes(tempFile, signedMessage.ContentInfo.Content);
                     XMLInfo xmlInfo = new XMLInfo(tempFile);
-                    textBoxCryptoErrors.Text += (StringEN.cargoID + xmlInfo.cargoID + "\r\n");
-                    textBoxCryptoErrors.Text += (StringEN.senderUN + xmlInfo.senderUN + "\r\n");
-                    textBoxCryptoErrors.Text += (StringEN.senderFN + xmlInfo.senderFN + "\r\n");
-                    textBoxCryptoErrors.Text += (StringEN.recipientUN + xmlInfo.recipientUN + "\r\n");
-                    textBoxCryptoErrors.Text += (StringEN.recipientFN + xmlInfo.recipientFN + "\r\n");
-                    textBoxCryptoErrors.Text += (StringEN.trackingID + xmlInfo.trackingID + "\r\n");
-                    textBoxCryptoErrors.Text += (StringEN.trackingDesc + xmlInfo.trackingDesc + "\r\n");
+                    textBoxXMLInfo.Text += (StringEN.cargoID + xmlInfo.cargoID + "\r\n");
+                    textBoxXMLInfo.Text += (StringEN.senderUN + xmlInfo.senderUN + "\r\n");
+                    textBoxXMLInfo.Text += (StringEN.senderFN + xmlInfo.senderFN + "\r\n");
+                    textBoxXMLInfo.Text += (StringEN.recipientUN + xmlInfo.recipientUN + "\r\n");
+                    textBoxXMLInfo.Text += (StringEN.recipientFN + xmlInfo.recipientFN + "\r\n");
+                    textBoxXMLInfo.Text += (StringEN.trackingID + xmlInfo.trackingID + "\r\n");
+                    textBoxXMLInfo.Text += (StringEN.trackingDesc + xmlInfo.trackingDesc + "\r\n");
                    
                     try
                     {
                         string trackingDate = xmlInfo.trackingDate;
                         trackingDate = trackingDate.Substring(0, trackingDate.LastIndexOf("."));
                         IFormatProvider culture = new System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.LCID, true);
-                        DateTime ss = DateTime.ParseExact(trackingDate, "yyyy-MM-ddTHH:mm:ss", culture);
-                        textBoxCryptoErrors.Text += (StringEN.trackingDateTime + ss.ToString());
+                        DateTime trackingDateTime = DateTime.ParseExact(trackingDate, "yyyy-MM-ddTHH:mm:ss", culture);
+                        textBoxXMLInfo.Text += (StringEN.trackingDateTime + trackingDateTime.ToString());
                     }
                     catch
                     {
-                        textBoxCryptoErrors.Text += (StringEN.trackingDateTime + xmlInfo.trackingDate);
+                        textBoxXMLInfo.Text += (StringEN.trackingDateTime + xmlInfo.trackingDate);
                     }
                 }
                 catch (Exception ex)

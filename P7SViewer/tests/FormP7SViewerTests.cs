@@ -86,7 +86,7 @@ namespace P7SViewer
                 Assert.Equal(StringEN.cargoID + "C-17\r\n" + StringEN.senderUN + "alice\r\n" + StringEN.senderFN + "Alice Sender\r\n"
                     + StringEN.recipientUN + "bob\r\n" + StringEN.recipientFN + "Bob Recipient\r\n" + StringEN.trackingID + "T-9\r\n"
                     + StringEN.trackingDesc + "Delivered\r\n" + StringEN.trackingDateTime + new DateTime(2026, 3, 4, 5, 6, 7),
-                    Control<TextBox>(form, "textBoxCryptoErrors").Text);
+                    Control<TextBox>(form, "textBoxXMLInfo").Text);
 
                 signers.SelectedIndex = signers.Items.IndexOf("Bob Signer");
                 Dictionary<string, string> second = Properties(form);
@@ -105,7 +105,7 @@ namespace P7SViewer
             {
                 Assert.Equal("Alice Signer", Control<ComboBox>(form, "comboBoxSigners").Text);
                 Assert.Equal(StringEN.messageIntegrityOK, Properties(form)[StringEN.listViewIntegrityPropertiesCertificateStatus]);
-                Assert.StartsWith(StringEN.cargoID + "C-17\r\n", Control<TextBox>(form, "textBoxCryptoErrors").Text);
+                Assert.StartsWith(StringEN.cargoID + "C-17\r\n", Control<TextBox>(form, "textBoxXMLInfo").Text);
             }
         }
 
@@ -128,7 +128,7 @@ namespace P7SViewer
             using (form)
             {
                 Assert.Equal("Alice Signer", Control<ComboBox>(form, "comboBoxSigners").Text);
-                Assert.Equal("", Control<TextBox>(form, "textBoxCryptoErrors").Text);
+                Assert.Equal("", Control<TextBox>(form, "textBoxXMLInfo").Text);
             }
         }
 
