@@ -440,7 +440,7 @@ namespace P7SViewer
 
         private void ShowSigner(SignerInformations signer)
         {
-            ListViewItem i = new ListViewItem();
+            ListViewItem i;
             listViewSignedFileProperties.Items.Clear();
             try
             {
